@@ -1,0 +1,67 @@
+Class VuMeter
+    Private f As Font
+    Private rec As Rectangle
+    Private stringFormat As New StringFormat
+    Private w As Integer
+    Private h As Integer
+    Private b1 As Drawing2D.LinearGradientBrush
+    Private b2 As Brush
+    Private db As Double
+    Private g As Graphics
+
+    Private Color1 As Color = Color.FromArgb(255, 0, 0)
+    Private Color2 As Color = Color.FromArgb(255, 200, 0)
+    Private Color3 As Color = Color.FromArgb(100, 255, 0)
+
+    Private Function CreateFillBrush(ByVal pbox As PictureBox, _
+                                     ByVal direction As Drawing2D.LinearGradientMode, _
+                                     ByVal ColorType As Integer _
+                                     ) As Drawing2D.LinearGradientBrush
+
+        ' The two black colors are placeholders that the InterpolationColors set below replace.
+        Dim lgBrush As New _
+            Drawing2D.LinearGradientBrush( _
+                    pbox.ClientRectangle, _
+                    Color.Black, Color.Black, _
+                    direction)
+
+        ' the color blend model
+        Dim blend As New Drawing2D.ColorBlend()
+
+        Select Case ColorType
+            Case 0
+                ' The vertical gradient runs top to bottom, so red sits at the top. The horizontal
+                ' gradient is reversed so that red sits at the right end.
+                If direction = Drawing2D.LinearGradientMode.Vertical Then
+                    blend.Colors = New Color() {Color1, Color2, Color3}
+                Else
+                    blend.Colors = New Color() {Color3, Color2, Color1}
+                End If
+                ' GDI+ requires one position per color, starting at 0 and ending at 1.
+                blend.Positions = New Single() {0.0F, 0.5F, 1.0F}
+            Case 1
+                ' Three identical stops give a solid green fill with the same blend shape.
+                blend.Colors = New Color() {Color3, Color3, Color3}
+                blend.Positions = New Single() {0.0F, 0.5F, 1.0F}
+        End Select
+
+
+        ' an array of colors and an array of values 
+        ' which determine percentage of color #1, #2, and #3
+        ' 0% of color #1, etc. until color #3 at 100%
+        ' apply this to the previously created brush
+        lgBrush.InterpolationColors = blend
+
+        ' return the brush
+        Return lgBrush
+    End Function
+
+    ''' <summary>
+    ''' 20 x log10 of an amplitude ratio. For example, 1 gives 0 dB, 0.5 gives about -6.02 dB, and 0
+    ''' gives negative infinity.
+    ''' </summary>
+    Private Function VoltToDecibel(ByRef v As Double) As Double
+        Return 20 * Math.Log(v, 10)
+    End Function
+
+End Class
