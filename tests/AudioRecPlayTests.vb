@@ -64,4 +64,34 @@ Public Class AudioRecPlayTests
             Assert.Equal(0, samples(i + 1))
         Next
     End Sub
+
+    <Fact> Sub RecordInAnotherFormatThenSave()
+        Dim a As New AudioRecPlay()
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        a.Record(False, False, 11025, 0)
+        Assert.True(a.IsRecording())
+        Thread.Sleep(500)
+        a.Stop()
+        Dim elapsed As Long = sw.ElapsedMilliseconds
+        Dim saved As String = Path.Combine(Folder, "recorded.wav")
+        a.Save(saved)
+        Dim channels, bits, rate As Integer
+        Dim samples() As Integer = ReadWav(saved, channels, bits, rate)
+        Assert.Equal({1, 8, 11025}, {channels, bits, rate})
+        Assert.InRange(samples.Length * 1000L \ 11025, 500, elapsed)
+        ' voice.wav mixed down to mono peaks at 10240, which is 40 in 8 bits.
+        Assert.All(samples, Sub(v) Assert.Equal(40, Math.Abs(v)))
+    End Sub
+
+    <Fact> Sub LevelMeterMonoAndStereo()
+        AudioRecPlay.StartLevelMeter(0, False)
+        Assert.Equal(10240 / 32768, AudioRecPlay.GetLevel(), 4)
+        AudioRecPlay.StartLevelMeter(0, True)
+        Assert.Equal(16384 / 32768, AudioRecPlay.GetLevelLeft(), 4)
+        Assert.Equal(4096 / 32768, AudioRecPlay.GetLevelRight(), 4)
+    End Sub
+
+    <Fact> Sub DevNamesAreTheInputFiles()
+        Assert.Equal({"voice.wav", "tone.wav"}, AudioRecPlay.GetDevNames())
+    End Sub
 End Class
