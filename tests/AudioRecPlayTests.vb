@@ -94,4 +94,18 @@ Public Class AudioRecPlayTests
     <Fact> Sub DevNamesAreTheInputFiles()
         Assert.Equal({"voice.wav", "tone.wav"}, AudioRecPlay.GetDevNames())
     End Sub
+
+    <Fact> Sub WavToMp3ThenPlayTheMp3()
+        Dim wav As String = MakeWav(Path.Combine(Folder, "song.wav"), 1000, 22050, 8000, 8000)
+        Dim progress As New List(Of Single)
+        Dim a As New AudioRecPlay()
+        a.WavToMp3(wav, ProgressCallbackFunction:=Sub(p) progress.Add(p))
+        Assert.NotEmpty(progress)
+        Dim mp3 As String = Path.ChangeExtension(wav, ".mp3")
+        Assert.InRange(AudioRecPlay.GetFileLengthMillisec(mp3), 900, 1200)
+        a.OpenFile(mp3)
+        a.Play()
+        Assert.True(a.IsPlaying())
+        a.Close()
+    End Sub
 End Class
