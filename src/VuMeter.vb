@@ -64,4 +64,38 @@ Class VuMeter
         Return 20 * Math.Log(v, 10)
     End Function
 
+    ''' <summary>
+    ''' Shows a level from 0 to 1 in the box. The bar's length follows the level in decibels on a scale
+    ''' from -60 to 0 dB, so silence draws an empty bar. A vertical bar fills from the bottom and a
+    ''' horizontal one from the left, so that red sits at the loud end.
+    ''' </summary>
+    Friend Sub DrawLevel(ByVal pbox As PictureBox, ByVal level As Single, _
+                         ByVal direction As Drawing2D.LinearGradientMode, ByVal ColorType As Integer)
+        w = pbox.ClientSize.Width
+        h = pbox.ClientSize.Height
+        ' A box of no size, such as in a minimized form, has nothing to draw on.
+        If w = 0 Or h = 0 Then Exit Sub
+        f = pbox.Font
+        b1 = CreateFillBrush(pbox, direction, ColorType)
+        b2 = Brushes.Black
+        db = VoltToDecibel(level)
+        Dim fill As Double = Math.Min(Math.Max((db + 60) / 60, 0), 1)
+        If direction = Drawing2D.LinearGradientMode.Vertical Then
+            rec = New Rectangle(0, h - CInt(h * fill), w, CInt(h * fill))
+        Else
+            rec = New Rectangle(0, 0, CInt(w * fill), h)
+        End If
+
+        Dim bmp As New Bitmap(w, h)
+        g = Graphics.FromImage(bmp)
+        g.FillRectangle(b2, 0, 0, w, h)
+        g.FillRectangle(b1, rec)
+        stringFormat.Alignment = StringAlignment.Center
+        stringFormat.LineAlignment = StringAlignment.Center
+        g.DrawString(Math.Max(db, -60).ToString("0") & " dB", f, Brushes.White, New RectangleF(0, 0, w, h), stringFormat)
+        g.Dispose()
+        If pbox.Image IsNot Nothing Then pbox.Image.Dispose()
+        pbox.Image = bmp
+    End Sub
+
 End Class
