@@ -131,9 +131,10 @@ Friend Class MainForm
 
     Private Sub Ticker_Tick() Handles Ticker.Tick
         Dim Length As Integer = Audio.GetLength()
+        Dim Pos As Integer = Audio.GetPosition()
         Position.Maximum = Length
-        Position.Value = Math.Min(Audio.GetPosition(), Length)
-        StatusLabel.Text = Audio.GetMode() & "  " & Audio.GetPosition().ToString() & " / " & Length.ToString() & " ms"
+        Position.Value = Math.Min(Pos, Length)
+        StatusLabel.Text = Audio.GetMode() & "  " & Pos.ToString() & " / " & Length.ToString() & " ms"
         If StereoBox.Checked Then
             Meter.DrawLevel(LeftMeter, AudioRecPlay.GetLevelLeft(), Drawing2D.LinearGradientMode.Horizontal, 0)
             Meter.DrawLevel(RightMeter, AudioRecPlay.GetLevelRight(), Drawing2D.LinearGradientMode.Horizontal, 0)

@@ -165,7 +165,7 @@ static void speak(Alias *a, long upto) {
     if (out && *out && upto > a->spoken && ((f = fopen(out, "r+b")) || (f = fopen(out, "w+b")))) {
         long size;
         fseek(f, 0, SEEK_END);
-        size = ftell(f) < 44 ? 44 : ftell(f);
+        if ((size = ftell(f)) < 44) size = 44;
         fseek(f, size, SEEK_SET);
         for (long i = a->spoken; i < upto; i++) {
             for (int ch = 0; ch < 2; ch++)
