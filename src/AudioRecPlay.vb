@@ -36,7 +36,7 @@ Friend Class AudioRecPlay
     Private Shared Function GetShortPathName_Save(ByVal LongPathName As String) As String
         Const MAX_LEN As Integer = 256
         Dim Filename As String = Path.GetFileName(LongPathName)
-        Dim DirPath As String = Path.GetDirectoryName(LongPathName)
+        Dim DirPath As String = Path.GetDirectoryName(Path.GetFullPath(LongPathName))
         Dim RetVal As Integer = 0
         Dim ShortPath As String = Space(MAX_LEN)
         RetVal = GetShortPathName(DirPath, ShortPath, MAX_LEN)
@@ -342,6 +342,7 @@ Friend Class AudioRecPlay
             End If
             Thread.Sleep(100)
         Loop While Not proc.HasExited
+        proc.Dispose()
     End Sub
 
     '-------------------------------------------------------------------------------

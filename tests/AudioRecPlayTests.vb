@@ -81,6 +81,13 @@ Public Class AudioRecPlayTests
         Assert.InRange(samples.Length * 1000L \ 11025, 500, elapsed)
         ' voice.wav mixed down to mono peaks at 10240, which is 40 in 8 bits.
         Assert.All(samples, Sub(v) Assert.Equal(40, Math.Abs(v)))
+        ' A plain file name is saved in the current folder.
+        File.Delete(Path.Combine(Folder, "plain.wav"))
+        Directory.SetCurrentDirectory(Folder)
+        a.Record(False, False, 11025, 0)
+        a.Stop()
+        a.Save("plain.wav")
+        Assert.True(File.Exists(Path.Combine(Folder, "plain.wav")))
     End Sub
 
     <Fact> Sub LevelMeterMonoAndStereo()
