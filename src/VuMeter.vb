@@ -94,6 +94,7 @@ Class VuMeter
         stringFormat.LineAlignment = StringAlignment.Center
         g.DrawString(Math.Max(db, -60).ToString("0") & " dB", f, Brushes.White, New RectangleF(0, 0, w, h), stringFormat)
         g.Dispose()
+        b1.Dispose()
         If pbox.Image IsNot Nothing Then pbox.Image.Dispose()
         pbox.Image = bmp
     End Sub
