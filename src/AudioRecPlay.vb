@@ -53,7 +53,7 @@ Friend Class AudioRecPlay
 
 
     '-------------------------------------------------------------------------------
-    ' iNSTANCING
+    ' INSTANCING
     '-------------------------------------------------------------------------------
     Friend Sub New()
         ' The counter is shared, so each instance gets its own MCI alias. For example, the third
@@ -336,9 +336,9 @@ Friend Class AudioRecPlay
         ' output size as a fraction of the estimate.
         Do
             If ProgressCallbackFunction IsNot Nothing AndAlso nMax > 0 Then
-                Dim FileLenght As Long
-                If File.Exists(Mp3File) Then FileLenght = My.Computer.FileSystem.GetFileInfo(Mp3File).Length
-                ProgressCallbackFunction(FileLenght / nMax)
+                Dim FileLength As Long
+                If File.Exists(Mp3File) Then FileLength = My.Computer.FileSystem.GetFileInfo(Mp3File).Length
+                ProgressCallbackFunction(FileLength / nMax)
             End If
             Thread.Sleep(100)
         Loop While Not proc.HasExited
