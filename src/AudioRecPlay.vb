@@ -142,7 +142,7 @@ Friend Class AudioRecPlay
         ss &= " samplespersec " & SamplesPerSec.ToString()
         ' For example, stereo 16-bit at 44100 gives 4 x 44100 = 176400 bytes per second.
         ss &= " bytespersec " & (Alignment * SamplesPerSec).ToString()
-        Dim Ret As Integer = mciSendString("set " & MediaName & ss, "", 0, 0)
+        mciSendString("set " & MediaName & ss, "", 0, 0)
     End Sub
 
     '-------------------------------------------------------------------------------
@@ -197,7 +197,7 @@ Friend Class AudioRecPlay
         ' A return code of 0 means the waveaudio open succeeded; otherwise the file is retried as
         ' mpegvideo.
         If Ret = 0 Then Exit Sub
-        Ret = mciSendString("open """ & filename & """ type mpegvideo alias " & MediaName, "", 0, 0)
+        mciSendString("open """ & filename & """ type mpegvideo alias " & MediaName, "", 0, 0)
     End Sub
 
     Friend Sub Play(Optional ByVal FromMillisec As Integer = 0, Optional ByVal ToMillisec As Integer = 0)
