@@ -150,7 +150,7 @@ Friend Class AudioRecPlay
     '-------------------------------------------------------------------------------
     Friend Sub Record(ByVal Stereo As Boolean, ByVal Bits16 As Boolean, ByVal SamplesPerSec As Integer, _
                       Optional ByVal source As Integer = -1)
-        Dim Ret As Integer
+        Dim Attempt As Integer
 
         ' Closing discards any previous recording held under this alias.
         mciSendString("close " & MediaName, "", 0, 0)
@@ -163,7 +163,7 @@ Friend Class AudioRecPlay
 
         ' Blocks for up to 20 x 100 ms = 2 s waiting for the device to report "recording", then
         ' returns either way.
-        For Ret = 1 To 20
+        For Attempt = 1 To 20
             Thread.Sleep(100)
             If IsRecording() Then Exit For
         Next
