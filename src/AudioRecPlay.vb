@@ -135,7 +135,7 @@ Friend Class AudioRecPlay
         Dim Channels As Integer = If(Stereo, 2, 1)
         Dim BitsPerSample As Integer = If(Bits16, 16, 8)
         ' Alignment is the bytes per sample frame: channels x bytes per sample.
-        Dim Alignment As Integer = If(Stereo, 2, 1) * If(Bits16, 2, 1)
+        Dim Alignment As Integer = Channels * If(Bits16, 2, 1)
         Dim ss As String = " alignment " & Alignment.ToString()
         ss &= " channels " & Channels.ToString()
         ss &= " bitspersample " & BitsPerSample.ToString()
