@@ -4,8 +4,8 @@ Class VuMeter
     Private stringFormat As New StringFormat
     Private w As Integer
     Private h As Integer
-    Private b1 As Drawing2D.LinearGradientBrush
-    Private b2 As Brush
+    Private FillBrush As Drawing2D.LinearGradientBrush
+    Private BackBrush As Brush
     Private db As Double
     Private g As Graphics
 
@@ -76,8 +76,8 @@ Class VuMeter
         ' A box of no size, such as in a minimized form, has nothing to draw on.
         If w = 0 Or h = 0 Then Exit Sub
         f = pbox.Font
-        b1 = CreateFillBrush(pbox, direction, ColorType)
-        b2 = Brushes.Black
+        FillBrush = CreateFillBrush(pbox, direction, ColorType)
+        BackBrush = Brushes.Black
         db = VoltToDecibel(level)
         Dim fill As Double = Math.Min(Math.Max((db + 60) / 60, 0), 1)
         If direction = Drawing2D.LinearGradientMode.Vertical Then
@@ -88,13 +88,13 @@ Class VuMeter
 
         Dim bmp As New Bitmap(w, h)
         g = Graphics.FromImage(bmp)
-        g.FillRectangle(b2, 0, 0, w, h)
-        g.FillRectangle(b1, rec)
+        g.FillRectangle(BackBrush, 0, 0, w, h)
+        g.FillRectangle(FillBrush, rec)
         stringFormat.Alignment = StringAlignment.Center
         stringFormat.LineAlignment = StringAlignment.Center
         g.DrawString(Math.Max(db, -60).ToString("0") & " dB", f, Brushes.White, New RectangleF(0, 0, w, h), stringFormat)
         g.Dispose()
-        b1.Dispose()
+        FillBrush.Dispose()
         If pbox.Image IsNot Nothing Then pbox.Image.Dispose()
         pbox.Image = bmp
     End Sub
